@@ -16,7 +16,7 @@ Public Class TextEdit
         Catch ex As Exception
         End Try
 
-        Return temp & ".ED." & Timer & If(read, ".R" & size, ".W" & size) & ".txt"
+        Return temp & ".ED." & DateAndTime.Timer & If(read, ".R" & size, ".W" & size) & ".txt"
     End Function
 
     Public Function Run(ByRef frm1 As Form, ByRef msghdl As MsgHandler101, Editor As String, ByRef dbtext As Object, read As Boolean, size As Int16, Optional temp As String = "") As Boolean

@@ -1,0 +1,7 @@
+''' <summary>
+''' An element of a Table; Compare says whether this element is below (negative), equal to (zero)
+''' or above (positive) d.
+''' </summary>
+Public MustInherit Class Data
+    Public MustOverride Function Compare(ByRef d As Data) As Short
+End Class
