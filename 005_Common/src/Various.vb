@@ -440,4 +440,22 @@ Public Class Various
         End Try
     End Function
 
+    ''' <summary>
+    ''' The date that text "yyyy-MM-dd" holds, as "dd.MM.yyyy".
+    ''' </summary>
+    Public Shared Function ND10(text As String) As String
+        Return Mid(text, 9, 2) & "." & Mid(text, 6, 2) & "." & LSTR(text, 4)
+    End Function
+
+    Public Shared Function CD10(dt As Date) As String
+        Return Format(dt, "yyyy-MM-dd")
+    End Function
+
+    ''' <summary>
+    ''' Opens the help document file &amp; ".pdf" with the system's viewer.
+    ''' </summary>
+    Public Shared Sub Help(file As String)
+        Process.Start(file & ".pdf")
+    End Sub
+
 End Class
