@@ -1,6 +1,10 @@
 -- Practice database "medfasop": the tables, views and functions the given SQL reads (PostgreSQL).
 CREATE SCHEMA dbo;
 
+-- SQL Server stores 1 and 0 into a bit column (SQL.vb writes them so): let an integer go into a boolean
+-- column on assignment, as there.
+UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
+
 -- The user's language (E, F, G or I), kept here only; every *UserLanguage function answers in it.
 CREATE TABLE dbo.T_UserLanguage (Lang char(1) NOT NULL);
 INSERT INTO dbo.T_UserLanguage VALUES ('E');
