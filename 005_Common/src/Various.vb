@@ -455,7 +455,12 @@ Public Class Various
     ''' Opens the help document file &amp; ".pdf" with the system's viewer.
     ''' </summary>
     Public Shared Sub Help(file As String)
-        Process.Start(file & ".pdf")
+        Try
+            Process.Start(file & ".pdf")
+        Catch ex As ComponentModel.Win32Exception
+            ' Mono no longer hands a document to the desktop's opener itself.
+            Process.Start("xdg-open", """" & file.Replace("\"c, IO.Path.DirectorySeparatorChar) & ".pdf""")
+        End Try
     End Sub
 
 End Class
