@@ -162,7 +162,7 @@ Module ENCODING
     Private sql4text As String = "SELECT Text? From dbo.uf_Text() AS uf_Text_1 WHERE ID='"
     Public Function GetText(id As String) As String
         Dim ad As New ADO2NET.ADO2NET
-        ad.Open(sqlcsm, sql4text & SqlText(id) & "'")
+        ad.Open(sqlcsm, sql4text.Replace("?", lng) & SqlText(id) & "'")
         If ad.Read Then
             GetText = ad.GetValueI(0)
         Else
@@ -426,7 +426,7 @@ Module ENCODING
         sw.Write(ft)
         sw.Flush()
         sw.Close()
-
+        Return pathf
     End Function
 
     Private Function Text4GRP(min As Integer) As String
