@@ -116,7 +116,7 @@ Public Class FormHelp
 		FormHelp.dbdoc = dbdoc
 		' List order is the preference; the first browser whose executable starts is kept, and
 		' that probe process is killed at once.
-		Dim browser As String = "brave;chrome;msedge, ;", rdr() As String = Split(browser, ";")
+		Dim browser As String = "brave;chrome;msedge", rdr() As String = Split(browser, ";")
 		For Each browser In rdr
 			Try
 				Process.Start(browser & ".exe").Kill()

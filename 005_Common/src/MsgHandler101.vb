@@ -30,7 +30,8 @@ Public Class MsgHandler101
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
-
+        ' Mono centres a CenterScreen form only after OnLoad: centred here, Manual keeps the place set next.
+        CenterToScreen() : StartPosition = System.Windows.Forms.FormStartPosition.Manual
         frmhdl.fpos.MovePosition(Me)
     End Sub
 
@@ -121,6 +122,7 @@ Public Class MsgHandler101
         End If
 
         ' With no icon flag, Information is shown.
+        Critical.Visible = False : Question.Visible = False : Exclamation.Visible = False : Information.Visible = False
         If button(6) = 1 Then
             Critical.Visible = True
         ElseIf button(7) = 1 Then
