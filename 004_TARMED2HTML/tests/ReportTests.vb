@@ -7,15 +7,17 @@ Public Class ReportTests
     Shared ReadOnly CST As String = CSM.Replace("medfasop", "tarmed")
     Shared ReadOnly Dir As String = IO.Path.GetTempPath() & "t2h/"
 
-    Shared Function Sql(cs As String, q As String) As Object
+    Shared Function Sql(cs As String, q As String, Optional v As Object = Nothing) As Object
         Using cn As New SqlConnection(cs)
             cn.Open()
-            Return New SqlCommand(q, cn).ExecuteScalar()
+            Dim c As New SqlCommand(q, cn)
+            If v IsNot Nothing Then c.Parameters.AddWithValue("@v", v)
+            Return c.ExecuteScalar()
         End Using
     End Function
 
     Shared Function T(id As String) As String
-        Return Sql(CSM, "SELECT TextG FROM T_Text WHERE ID='" & id & "'")
+        Return Sql(CSM, "SELECT TextG FROM T_Text WHERE ID=@v", id)
     End Function
 
     Sub New()
@@ -71,7 +73,7 @@ Public Class ReportTests
     <Fact>
     Public Sub AnotherTarberShowsUvgStatusAndEndStatusesMeanNoEbb()
         For Each st In {"END", "fin", "Ende", "Fine"}
-            Sql(CSM, "UPDATE T_EBB SET Status='" & st & "' WHERE PID=8001")
+            Sql(CSM, "UPDATE T_EBB SET Status=@v WHERE PID=8001", st)
             Dim html = Run("pid=8001", "sid=8001", "cid=8001", "country=CH", "tmins=25", "patient=Beispiel Ben")
             Assert.Contains("<td>" & T("O.TARBER.2") & "</td><td>UVG-Fall 4711</td>", html)
             Assert.Contains("<h2>TARMED-Codierung Beispiel Ben</h2>", html)

@@ -7,7 +7,9 @@ Public Class SQLTests
         Using cn As New SqlClient.SqlConnection(CS)
             cn.Open()
             Call New SqlClient.SqlCommand(sql, cn).ExecuteNonQuery()
-            Dim r = New SqlClient.SqlCommand("SELECT Name, Born, Dead, Weight FROM T_Patient WHERE PID=" & pid, cn).ExecuteReader()
+            Dim q As New SqlClient.SqlCommand("SELECT Name, Born, Dead, Weight FROM T_Patient WHERE PID=@pid", cn)
+            q.Parameters.AddWithValue("@pid", pid)
+            Dim r = q.ExecuteReader()
             If Not r.Read() Then Return "none"
             Return String.Join("|", {r(0), r(1), r(2), r(3)}.Select(Function(o) If(IsDBNull(o), "NULL", Convert.ToString(o, CultureInfo.InvariantCulture))))
         End Using

@@ -2,9 +2,9 @@
 // its few T-SQL forms rewritten (TSql.cs), to PostgreSQL through Npgsql, one PostgreSQL session per client
 // connection, and sends the results back as SQL Server would. It serves what System.Data.SqlClient sends:
 // PRELOGIN (no encryption), LOGIN7 (its database is the PostgreSQL database of that name, lowercased; no
-// authentication), SQL batches, transaction begin/commit/rollback, the reset flag of a pooled connection and
-// attention. Port: first argument, else SQLSERVER_PORT, else 14330. PostgreSQL: host PGHOST (default
-// /var/run/postgresql), role "practice".
+// authentication), SQL batches, sp_executesql RPCs (a command with parameters), transaction begin/commit/rollback,
+// the reset flag of a pooled connection and attention. Port: first argument, else SQLSERVER_PORT, else 14330.
+// PostgreSQL: host PGHOST (default /var/run/postgresql), role "practice".
 using System.Globalization;
 using System.Net;
 using System.Net.Sockets;
@@ -34,6 +34,7 @@ sealed class Session(TcpClient client, int spid)
     NpgsqlConnection pg;
     int packetSize = 4096;
     long tran, tranCount; // current transaction descriptor (0: none)
+    List<NpgsqlParameter> args; // the values of the sp_executesql being run (null: none); DONE tokens are then DONEINPROC
 
     enum Kind { Int, Bit, Flt, Dec, Dt, NVar, Plp }
     record Col(string Name, Kind Kind, int Len, byte Prec, byte Scale);
@@ -49,11 +50,12 @@ sealed class Session(TcpClient client, int spid)
                 if (type == 0x12) PreLogin();
                 else if (type == 0x10) { if (!Login(data)) { Flush(); return; } }
                 else if (type == 0x06) Done(0x20, 0, 0);
-                else if (type is 0x01 or 0x0E)
+                else if (type is 0x01 or 0x03 or 0x0E)
                 {
                     int skip = BitConverter.ToInt32(data, 0); // ALL_HEADERS
                     if ((status & 0x18) != 0) Reset(status);
                     if (type == 0x01) Batch(U.GetString(data, skip, data.Length - skip));
+                    else if (type == 0x03) Rpc(data, skip);
                     else Transaction(data, skip);
                 }
                 else { Error(50000, 16, $"request type {type} not supported"); Done(2, 0, 0); }
@@ -184,6 +186,61 @@ sealed class Session(TcpClient client, int spid)
         cmd.ExecuteNonQuery();
     }
 
+    // sp_executesql (ProcID 10 or by name): @stmt, @params (unused: each value brings its type), then the values,
+    // run as a batch with them as named parameters; strings and NULLs go as PostgreSQL's "unknown", as literals do.
+    void Rpc(byte[] d, int at)
+    {
+        var r = new BinaryReader(new MemoryStream(d, at, d.Length - at));
+        int n = r.ReadUInt16();
+        bool sp = n == 0xFFFF ? r.ReadUInt16() == 10 : U.GetString(r.ReadBytes(n * 2)).Equals("sp_executesql", StringComparison.OrdinalIgnoreCase);
+        r.ReadUInt16(); // option flags
+        string stmt = null;
+        var list = new List<NpgsqlParameter>();
+        try
+        {
+            if (!sp) throw new NotSupportedException("only sp_executesql is supported");
+            for (int i = 0; r.BaseStream.Position < r.BaseStream.Length; i++)
+            {
+                string name = U.GetString(r.ReadBytes(r.ReadByte() * 2));
+                r.ReadByte(); // status flags
+                byte t = r.ReadByte();
+                long max = t switch { 0xE7 => r.ReadUInt16(), 0x63 => r.ReadUInt32(), 0x2A => 0, 0x26 or 0x68 or 0x6D or 0x6A or 0x6C or 0x6F => r.ReadByte(),
+                    _ => throw new NotSupportedException($"parameter type 0x{t:X2} not supported") };
+                byte scale = t is 0x6A or 0x6C ? r.ReadBytes(2)[1] : t == 0x2A ? r.ReadByte() : (byte)0;
+                if (t is 0xE7 or 0x63) r.ReadBytes(5); // collation
+                object v = DBNull.Value;
+                if (t == 0xE7 && max == 0xFFFF) // PLP: total length, then chunks up to a zero length
+                {
+                    var s = new MemoryStream();
+                    if (r.ReadUInt64() != ulong.MaxValue) { for (int c; (c = r.ReadInt32()) > 0;) s.Write(r.ReadBytes(c)); v = U.GetString(s.ToArray()); }
+                }
+                else if ((t == 0xE7 ? r.ReadUInt16() : t == 0x63 ? r.ReadUInt32() : r.ReadByte()) is var len && len != (t == 0xE7 ? 0xFFFF : t == 0x63 ? uint.MaxValue : 0))
+                {
+                    var b = r.ReadBytes((int)len);
+                    v = t switch
+                    {
+                        0x26 => len switch { 1 => (short)b[0], 2 => BitConverter.ToInt16(b), 4 => BitConverter.ToInt32(b), _ => BitConverter.ToInt64(b) },
+                        0x68 => b[0] != 0,
+                        0x6D => len == 4 ? BitConverter.ToSingle(b) : BitConverter.ToDouble(b),
+                        0x6A or 0x6C => new decimal(BitConverter.ToInt32(b, 1), len > 5 ? BitConverter.ToInt32(b, 5) : 0, len > 9 ? BitConverter.ToInt32(b, 9) : 0, b[0] == 0, scale),
+                        0x6F => new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b)).AddTicks((long)Math.Round(BitConverter.ToUInt32(b, 4) * 1e7 / 300)),
+                        0x2A => DateTime.MinValue.AddDays((int)new BigInteger(b.AsSpan((int)len - 3), true))
+                            .AddTicks((long)new BigInteger(b.AsSpan(0, (int)len - 3), true) * (long)Math.Pow(10, 7 - scale)),
+                        _ => U.GetString(b),
+                    };
+                }
+                if (i == 0) stmt = v as string;
+                else if (i > 1) list.Add(v is string or DBNull ? new(name, NpgsqlTypes.NpgsqlDbType.Unknown) { Value = v } : new(name, v));
+            }
+        }
+        catch (Exception e) when (e is NotSupportedException or EndOfStreamException) { Error(50000, 16, e.Message); Done(2, 0, 0); return; }
+        args = list;
+        try { Batch(stmt ?? ""); }
+        finally { args = null; }
+        o.Write((byte)0x79); o.Write(0); // RETURNSTATUS
+        Done(0, 0xE0, 0, 0xFE); // DONEPROC
+    }
+
     void Batch(string sql)
     {
         var statements = TSql.Statements(sql);
@@ -205,6 +262,7 @@ sealed class Session(TcpClient client, int spid)
     void Statement(string sql, ushort more)
     {
         using var batch = new NpgsqlBatch(pg) { BatchCommands = { new NpgsqlBatchCommand(sql) } };
+        if (args != null) batch.BatchCommands[0].Parameters.AddRange(args.Select(a => a.Clone()).ToArray());
         var cols = new List<Col>();
         var rows = new List<object[]>();
         using (var r = batch.ExecuteReader())
@@ -306,7 +364,11 @@ sealed class Session(TcpClient client, int spid)
         }
     }
 
-    void Done(ushort status, ushort cmd, long count) { o.Write((byte)0xFD); o.Write(status); o.Write(cmd); o.Write(count); }
+    void Done(ushort status, ushort cmd, long count, byte token = 0xFD)
+    {
+        if (token == 0xFD && args != null) (token, status) = (0xFF, (ushort)(status | 1)); // DONEINPROC, more to come
+        o.Write(token); o.Write(status); o.Write(cmd); o.Write(count);
+    }
 
     void Error(int number, byte cls, string msg) => Token(0xAA, w =>
     {
