@@ -328,7 +328,7 @@ namespace CText
 				while (db.Read())
 				{
 					string hlp = "";
-					idText.id = (db.GetValueI(0)).ToString();
+					idText.id = (db.GetValueI(0)).ToString().ToUpper();
 					cText t = (cText)tText.Find(idText, "=");
 					dummy = t.text.Split('^');
 					t.text = dummy[0];

@@ -17,7 +17,7 @@ DELETE FROM T_MsgHandler WHERE ID BETWEEN 9100 AND 9199;
 DELETE FROM T_CaseHistoryMeta WHERE ID1 IN (91,92); DELETE FROM T_ConsultationMeta WHERE ID1 IN (91,92);
 DELETE FROM T_Formula2ID WHERE F1 IN (91,92);
 INSERT INTO T_Text VALUES ('CT.A','Alpha','AlphaF','',''), ('CT.H1','Label^help e','LabelF^help f','',''),
- ('CT.H2','L2^help e2','L2F','','');
+ ('CT.h2','L2^help e2','L2F','','');
 INSERT INTO T_Option VALUES ('CT.O',3,'three','','',''), ('CT.O',1,'one','','',''), ('CT.O',2,'two','','','');
 INSERT INTO T_MsgHandler VALUES (9100,'Msg','','','','Help','','',''), (9101,'NoHelp','','','','','','','');
 INSERT INTO T_CaseHistoryMeta VALUES (91,0,'Beta','','','',NULL,NULL), (92,0,'Alpha','','','',9,NULL),

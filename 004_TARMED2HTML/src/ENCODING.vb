@@ -286,7 +286,7 @@ Module ENCODING
 
         Public mlnr As String
         Public slnr As String = ""
-        Public grp As Char = ""
+        Public grp As String = ""
         Public sort As Byte
         Public fakt As Integer = 0
         Public ebb As Boolean

@@ -43,7 +43,7 @@ Public Class ReportTests
         Console.SetOut(out)
         Program.Main({Dir & "setup.txt", "per=2024-03-05", "lng=G", "pog=False"}.Concat(a).ToArray())
         Console.SetOut(con)
-        Return IO.File.ReadAllText(out.ToString.Trim, Text.Encoding.GetEncoding(28605)).Replace(ChrW(0), "").Replace(vbLf, "")
+        Return IO.File.ReadAllText(out.ToString.Trim, Text.Encoding.GetEncoding(28605)).Replace(vbLf, "")
     End Function
 
     Shared Function Row(tar As String, grp As String, min As String, anz As String, txt As String) As String
@@ -63,7 +63,7 @@ Public Class ReportTests
                        ">05.03.2024<", ">40'K<", ">45' (+5')<", ">Dr. Test<",
                        Row("80.0010", "", "10'", "2", "Konsultation") & Row("80.0020", "+10", "15'", "1", "Gruppe") & Row("80.0021", "80.0020", "20'", "2", "Teil") &
                        Row("80.0022", "80.0020", "&#8710;", "1", "Delta") & Row("80.0030", "", "", "x", "Storno") & "</table>"}
-            Assert.Contains(s, html)
+            Assert.Contains(s, html, StringComparison.Ordinal)
         Next
         ' pog: the delta entry ends the group, and counts show "-".
         Assert.Contains(Row("80.0010", "", "10'", "-", "Konsultation") & Row("80.0020", "+10", "15'", "1", "Gruppe") & Row("80.0021", "80.0020", "20'", "-", "Teil") &

@@ -297,6 +297,7 @@ Public Class Various
             End Select
 
             ' nun werden alle Teilzeiten kompakt angeordnet
+            dt = ""
             If date_time(1, 3) <> "" Then
                 ' nun muss nur mehr Datum und Zeit zusammengeführt werden
                 dt = date_time(1, 3) ' JAHR

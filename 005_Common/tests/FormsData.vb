@@ -1,6 +1,6 @@
 ''' <summary>
-''' For the window tests: their rows, put in afresh before CText loads them (IDs upper case, as CText's help pass finds
-''' them so); outside programs as scripts on PATH; modal dialogs driven.
+''' For the window tests: their rows, put in afresh before CText loads them; outside programs as scripts on PATH; modal
+''' dialogs driven.
 ''' </summary>
 Module FormsData
 	ReadOnly CS As String = "Data Source=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "14330") & ";Initial Catalog=medfasop;User ID=sa;Password=sa"

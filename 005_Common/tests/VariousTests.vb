@@ -53,6 +53,7 @@ Public Class VariousTests
             Assert.Equal("01.02.2024 10:00", IsDT("1.2.2024 10", "DMYHM", 1))
             Assert.Equal("01.02.2024 10:59:59", IsDT("1.2.2024 10", "DMYHM", 2))
             Assert.Equal("01.02.2024", IsDT("1.2.24", "DMY", 0))
+            Assert.Equal("14:30", IsDT("14:30", "HM", 1))
             Assert.Equal("False", IsDT("1.2.2024 10", "DMY", 1))
             Assert.Equal("False", IsDT("32.1.2024", "DMY", 1))
         Finally

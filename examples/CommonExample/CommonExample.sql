@@ -1,5 +1,4 @@
 -- Texts of CommonExample (form 949, message 9490) and the phone kinds, in the practice database (psql -d medfasop).
--- IDs upper case, as CText's help pass finds texts with "^" so.
 DELETE FROM dbo.T_Text WHERE ID LIKE '949%';
 INSERT INTO dbo.T_Text (ID, TextE, TextG) VALUES
   ('949', 'Common example^!Pick a phone kind, type the number, then press Save.', 'Beispiel^!Telefonart wählen, Nummer eingeben, dann Speichern.'),
