@@ -93,6 +93,7 @@ Module ENCODING
         ' The address function gets vbNewLine as its line separator, which is then turned into
         ' HTML breaks.
         bill = bill.Replace(vbNewLine, "<br>")
+        ad.Close()
     End Sub
 
     Public Sub SetEncode(encode As Byte)
@@ -121,7 +122,8 @@ Module ENCODING
             scd.CommandText = sqlm
             scd.ExecuteNonQuery()
         Catch ex As Exception
-            str.Rollback()
+            ' Where the connection failed to open, no transaction was begun.
+            str?.Rollback()
             scn.Close()
             scn = Nothing
             Line2Protocol("Rollback performed for: " & sqlm)
@@ -141,7 +143,7 @@ Module ENCODING
             cmd.CommandText = sqlt
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-            trn.Rollback()
+            trn?.Rollback()
             str.Rollback()
             scn.Close()
             cnn.Close()
@@ -447,6 +449,8 @@ Module ENCODING
         Else
             Dim xlmin As Integer = lmin
             If xlmin < 0 Then xlmin = xlmin * -1
+            ' A service without minutes counts its quantity as it is.
+            If xlmin = 0 Then xlmin = 1
             ' "/" yields a Double, and assigning it to Integer rounds half to even: fakt 25 with
             ' lmin -10 gives 2.5, which becomes 2.
             Dim xmin As Integer = (fakt / xlmin)

@@ -32,9 +32,9 @@ Public Class ReportTests
             "INSERT INTO T_Incident VALUES (8001,'UVG-Fall 4711'); INSERT INTO T_EBB VALUES (8000,'2024-01-01','laufend'),(8001,'2024-01-01','Ende')")
         Sql(CST, "DELETE FROM T_CODIERUNG WHERE PID" & k & "DELETE FROM T_QTD WHERE SID" & k & "DELETE FROM T_LEISTUNG WHERE LNR LIKE '80.00%';" &
             "INSERT INTO T_QTD VALUES (8000,'12'); INSERT INTO T_LEISTUNG (TARBER, LNR, LMIN, TYP, EBB, BEZG) VALUES (1,'80.0010',5,1,true,'Konsultation'),(1,'80.0020',10,1,true,'Gruppe')," &
-            "(1,'80.0021',10,1,true,'Teil'),(1,'80.0022',5,1,true,'Delta'),(1,'80.0030',5,1,true,'Storno'),(2,'80.0040',10,1,true,'Unfall');" &
+            "(1,'80.0021',10,1,true,'Teil'),(1,'80.0022',5,1,true,'Delta'),(1,'80.0030',5,1,true,'Storno'),(2,'80.0040',10,1,true,'Unfall'),(1,'80.0050',0,1,true,'Pauschale');" &
             "INSERT INTO T_CODIERUNG VALUES (8000,8000,'2024-03-05','80.0010',10,true,1,NULL,0),(8000,8000,'2024-03-05','80.0020',15,true,1,'80.0021,20;80.0022,5,12',0)," &
-            "(8000,8000,'2024-03-05','80.0030',-5,true,1,NULL,0),(8001,8001,'2024-03-05','80.0040',10,false,2,NULL,0)")
+            "(8000,8000,'2024-03-05','80.0030',-5,true,1,NULL,0),(8000,8000,'2024-03-05','80.0050',3,true,1,NULL,0),(8001,8001,'2024-03-05','80.0040',10,false,2,NULL,0)")
     End Sub
 
     ' Runs Main and reads the report at the path it prints.
@@ -62,12 +62,12 @@ Public Class ReportTests
                        ">Muster Anna<br>Weg 1<br>8000 Zürich<br>DE<", "<td>" & T("O.Sex.2") & "<", "Muster Anna (" & T("43.EBB") & ")</h2>",
                        ">05.03.2024<", ">40'K<", ">45' (+5')<", ">Dr. Test<",
                        Row("80.0010", "", "10'", "2", "Konsultation") & Row("80.0020", "+10", "15'", "1", "Gruppe") & Row("80.0021", "80.0020", "20'", "2", "Teil") &
-                       Row("80.0022", "80.0020", "&#8710;", "1", "Delta") & Row("80.0030", "", "", "x", "Storno") & "</table>"}
+                       Row("80.0022", "80.0020", "&#8710;", "1", "Delta") & Row("80.0030", "", "", "x", "Storno") & Row("80.0050", "", "3", "3", "Pauschale") & "</table>"}
             Assert.Contains(s, html, StringComparison.Ordinal)
         Next
         ' pog: the delta entry ends the group, and counts show "-".
         Assert.Contains(Row("80.0010", "", "10'", "-", "Konsultation") & Row("80.0020", "+10", "15'", "1", "Gruppe") & Row("80.0021", "80.0020", "20'", "-", "Teil") &
-                        Row("80.0030", "", "", "x", "Storno") & "</table>", RunA("pog=True"))
+                        Row("80.0030", "", "", "x", "Storno") & Row("80.0050", "", "3", "-", "Pauschale") & "</table>", RunA("pog=True"))
     End Sub
 
     <Fact>
@@ -94,5 +94,12 @@ Public Class ReportTests
         SetEncode(2)
         Assert.Equal(11, CInt(Sql(CSM, enc & "T_TreatmentTime WHERE PID=8000")))
         Assert.StartsWith("Rollback performed for: UPDATE [T_CODIERUNG] SET [Encode]=2 WHERE [PID]=8000", IO.File.ReadAllText(Dir & "TARMED2HTML.protocol.txt"))
+        ' Either connection fails to open: the first update is rolled back, or never made.
+        ENCODING.sqlcst = "Data Source=127.0.0.1,1;User ID=sa;Password=sa;Connect Timeout=1"
+        SetEncode(3)
+        ENCODING.sqlcsm = ENCODING.sqlcst
+        SetEncode(4)
+        Assert.Equal(11, CInt(Sql(CSM, enc & "T_TreatmentTime WHERE PID=8000")))
+        Assert.EndsWith("[Encode]=3 WHERE [PID]=8000 AND [SID]=8000 AND [Datum]='2024-03-05'" & vbNewLine & "Rollback performed for: UPDATE [T_TreatmentTime] SET [Encode]=4 WHERE [PID]=8000 AND [SID]=8000 AND CONVERT(varchar(10),[Started],120)='2024-03-05'" & vbNewLine, IO.File.ReadAllText(Dir & "TARMED2HTML.protocol.txt"))
     End Sub
 End Class
