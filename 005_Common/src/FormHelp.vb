@@ -115,14 +115,19 @@ Public Class FormHelp
 		FormHelp.main = main
 		FormHelp.dbdoc = dbdoc
 		' List order is the preference; the first browser whose executable starts is kept, and
-		' that probe process is killed at once.
-		Dim browser As String = "brave;chrome;msedge", rdr() As String = Split(browser, ";")
+		' that probe process is killed at once. A browser that runs already takes the probe over:
+		' Start then gives Nothing or a process that has ended, and the browser is kept all the same.
+		Dim browser As String = "brave;chrome;msedge", rdr() As String = Split(browser, ";"), probe As Process
 		For Each browser In rdr
 			Try
-				Process.Start(browser & ".exe").Kill()
-				reader = browser
+				probe = Process.Start(browser & ".exe")
 			Catch ex As Exception
 				Continue For
+			End Try
+			reader = browser
+			Try
+				probe.Kill()
+			Catch ex As Exception
 			End Try
 			Exit Sub
 		Next

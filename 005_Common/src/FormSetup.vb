@@ -48,7 +48,8 @@ Public Class FormSetup
             [ctype] = ctrl.GetType.Name
             Select Case [ctype]
                 Case "DataGridView", "DataGrid"
-                    LoadGridViewHeader(frm, CType(ctrl, DataGridView), tip)
+                    ' A legacy DataGrid has no DataGridView columns to translate.
+                    If TypeOf ctrl Is DataGridView Then LoadGridViewHeader(frm, CType(ctrl, DataGridView), tip)
                 Case "ListView"
                     LoadListViewHeader(frm, CType(ctrl, ListView), tip)
                 Case Else
@@ -182,7 +183,7 @@ Public Class FormSetup
                 For Each item In splitter
                     If item.Length > 0 Then
                         If Various.RSTR(text, Len(vbCrLf)) = vbCrLf Then
-                            item = Various.LSTR(text, Len(text) - Len(vbCrLf))
+                            text = Various.LSTR(text, Len(text) - Len(vbCrLf))
                         End If
                     End If
                 Next

@@ -46,6 +46,8 @@ Public Class Phone
         Dim phoneStri As String
 
 
+        ' A new load starts from empty entries, so no number of the last load stays.
+        phoneTab.Dispose()
         i = 0
         For Each msg As CText.CText.sOption In CText.CText.GetOption("10.O.Phone")
             pe = New phoneEle
@@ -135,6 +137,8 @@ Public Class Phone
         ' When read-only, picking an item only reopens the list and changes neither the text nor
         ' an entry.
         If read Then Me.DroppedDown = True : Exit Sub
+        ' Nothing picked: the text and the entry last set stay.
+        If Me.SelectedIndex < 0 Then Exit Sub
 
         fpe.id = Me.SelectedIndex
         pe = CType(phoneTab.Find(fpe, "="), phoneEle)

@@ -249,15 +249,17 @@ Public Class SQL
 
         Dim SQL2NET As ADO2NET.ADO2NET : SQL2NET = New ADO2NET.ADO2NET
 
-        SQL2NET.Open(sqlcs, "SELECT [UpdateUser] FROM [dbo].[" & table & "] WHERE " & where & " AND [dbo].[uf_CompareDT]([UpdateTime],CAST('" & updatetime & "' AS DATETIME))<>0")
+        Try
+            SQL2NET.Open(sqlcs, "SELECT [UpdateUser] FROM [dbo].[" & table & "] WHERE " & where & " AND [dbo].[uf_CompareDT]([UpdateTime],CAST('" & updatetime & "' AS DATETIME))<>0")
 
-        CheckLastUpdate = Not SQL2NET.Read
+            CheckLastUpdate = Not SQL2NET.Read
 
-        If Not CheckLastUpdate Then
-            updateuser = SQL2NET.GetValueN("UpdateUser")
-        End If
-
-        SQL2NET.Close()
+            If Not CheckLastUpdate Then
+                updateuser = SQL2NET.GetValueN("UpdateUser")
+            End If
+        Finally
+            SQL2NET.Close()
+        End Try
     End Function
 
     Public Shared Function GetNEWIDS(ByRef sql As String, ByRef sqlcs As String) As String

@@ -48,7 +48,8 @@ Public Class TextEdit
             attr = FileDateTime(temp)
 
             Do
-                With Diagnostics.Process.Start(Editor, args & temp)
+                ' Quoted, a path with spaces reaches the editor as one argument.
+                With Diagnostics.Process.Start(Editor, args & """" & temp & """")
                     .WaitForExit()
                 End With
 

@@ -9,10 +9,10 @@ Public Class FormSetupTests
 		g.Controls.Add(i) : p.Controls.Add(a)
 		d.Columns.Add("c1", "") : d.Columns.Add("c2", "") : d.Columns.Add("c3", "")
 		l.Columns.Add("x") : l.Columns.Add("y")
-		f.Controls.AddRange({b, c, g, p, d, l})
+		f.Controls.AddRange({New DataGrid, b, c, g, p, d, l})
 		f.Menu = New MainMenu({New MenuItem("m", {New MenuItem("n")})})
 		FormSetup.UserLanguage(f, tip)
-		' By name before caption, in a panel; a "TEXT=OFF" box, not its children.
+		' By name before caption, in a panel; a "TEXT=OFF" box, not its children; past a legacy grid.
 		Assert.Equal("A1 tip B1 C1 G1 i", String.Join(" ", a.Text, tip.GetToolTip(a), b.Text, c.Text, g.Text, i.Text))
 		' Headers by grid and column, grid and number, column; menus.
 		Assert.Equal("H1 htip H2 H3 L1 y M1 N1", String.Join(" ", d.Columns(0).HeaderText, d.Columns(0).ToolTipText, d.Columns(1).HeaderText,

@@ -9,11 +9,16 @@ Public Class PhoneTests
 		Assert.Equal("Home 111|Office |Mobile 333", String.Join("|", p.Items.Cast(Of String)))
 		p.SelectedIndex = 1
 		Assert.Equal("Office ", p.Text)
-		' Typed: after the kind, into the selected entry.
+		p.SelectedIndex = -1
+		' Typed: after the kind, into the entry last selected.
 		p.Text = "Office 222"
 		GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(p, {New KeyEventArgs(Keys.D2)})
 		p.Unload(v)
 		Assert.Equal("111;222;333", v)
+		' Loaded again: none of the last numbers stays.
+		p.Load(ut, "9")
+		p.Unload(v)
+		Assert.Equal("9", v)
 		' ";;" less trailing empties is "", equal to NULL: kept.
 		v = DBNull.Value
 		q.Load(ut, v)

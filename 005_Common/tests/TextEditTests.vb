@@ -1,7 +1,7 @@
 Public Class TextEditTests
 	<Fact>
 	Sub EditorChangesTheText()
-		Dim te As New TextEdit(Path.GetTempPath(), "CommonForms", "u1")
+		Dim te As New TextEdit(Directory.CreateDirectory(Path.GetTempPath() & "Common Forms").FullName, "CommonForms", "u1")
 		Dim f As New Form With {.Tag = 0}, txt As Object = "hello"
 		Script("cfedit", "sleep 1; printf ' world' >> ""$1""")
 		Assert.True(te.Run(f, Nothing, "cfedit", txt, False, 100))

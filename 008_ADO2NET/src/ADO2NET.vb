@@ -26,7 +26,7 @@ Public Class ADO2NET
     End Function
 
     Public Sub Close()
-        rd.Close()
-        cn.Close()
+        rd?.Close()
+        cn?.Close()
     End Sub
 End Class
