@@ -48,13 +48,13 @@ Module patient2xml
             crn = rs.Fields("currdt").Value
             rs.Close()
 
-            ' The stamp goes down to the minute, so two runs within the same minute share one
-            ' folder.
-            dst = dst & "\Extract-" & crn.Year & Common.Various.LZ(2, crn.Month) & Common.Various.LZ(2, crn.Day) & "-" & Common.Various.LZ(2, crn.Hour) & Common.Various.LZ(2, crn.Minute) & "\"
+            ' The stamp goes down to the second, so each run gets a folder of its own.
+            dst = dst & "\Extract-" & crn.Year & Common.Various.LZ(2, crn.Month) & Common.Various.LZ(2, crn.Day) & "-" & Common.Various.LZ(2, crn.Hour) & Common.Various.LZ(2, crn.Minute) & Common.Various.LZ(2, crn.Second) & "\"
             Dim ditr As New IO.DirectoryInfo(dst)
             If Not ditr.Exists Then ditr.Create()
         Catch ex As Exception
             MsgBox("Abnormal end" & Common.Various.NEWLINE & Err.Description)
+            If adoc.State = ObjectStateEnum.adStateOpen Then adoc.Close()
             Exit Sub
         End Try
 #End Region
@@ -100,25 +100,25 @@ Module patient2xml
             rs.Close()
 
             Const CONSID = "CID"
-            ' A ## table is global and its name is fixed, so a second run while this connection is
-            ' open fails here. Closing adoc in Finally drops it.
-            adoc.Execute("CREATE TABLE ##ULCID (" & CONSID & " BIGINT)")
-            adoc.Execute("CREATE INDEX IXCID ON ##ULCID (" & CONSID & ")")
+            ' A # table belongs to this connection alone, so runs of other sessions don't meet it.
+            ' Closing adoc in Finally drops it.
+            adoc.Execute("CREATE TABLE #ULCID (" & CONSID & " BIGINT)")
+            adoc.Execute("CREATE INDEX IXCID ON #ULCID (" & CONSID & ")")
             ' This patient's consultation ids are collected once, so the three queries below
             ' select by them.
-            adoc.Execute("INSERT INTO ##ULCID SELECT CID FROM T_Consultation WHERE PID = " & pid)
+            adoc.Execute("INSERT INTO #ULCID SELECT CID FROM T_Consultation WHERE PID = " & pid)
 
-            sql = "SELECT * FROM T_Medicament WHERE CID IN (SELECT CID FROM ##ULCID)"
+            sql = "SELECT * FROM T_Medicament WHERE CID IN (SELECT CID FROM #ULCID)"
             rs.Open(sql, adoc, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
             rs.Save(dst & "T_Medicament.xml", PersistFormatEnum.adPersistXML)
             rs.Close()
 
-            sql = "SELECT * FROM T_ConsultationText WHERE CID IN (SELECT CID FROM ##ULCID)"
+            sql = "SELECT * FROM T_ConsultationText WHERE CID IN (SELECT CID FROM #ULCID)"
             rs.Open(sql, adoc, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
             rs.Save(dst & "T_ConsultationText.xml", PersistFormatEnum.adPersistXML)
             rs.Close()
 
-            sql = "SELECT * FROM T_ConsultationLink WHERE CID IN (SELECT CID FROM ##ULCID)"
+            sql = "SELECT * FROM T_ConsultationLink WHERE CID IN (SELECT CID FROM #ULCID)"
             rs.Open(sql, adoc, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
             rs.Save(dst & "T_ConsultationLink.xml", PersistFormatEnum.adPersistXML)
             rs.Close()

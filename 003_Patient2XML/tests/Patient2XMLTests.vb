@@ -53,15 +53,18 @@ Public Class Patient2XMLTests
         End Using
         Dim udl = Path.Combine(Tmp, "x.udl")
         File.WriteAllText(udl, "[oledb]" & vbCrLf & "; Everything after this line is an OLE DB initstring" & vbCrLf & "Provider=SQLOLEDB.1;Persist Security Info=True;" & cs, Text.Encoding.Unicode)
+        Dim stp = Path.Combine(Tmp, "MEDFASOP.Data.txt")
+        File.WriteAllText(stp, "SQLCONN=" & cs & vbLf & "UDLCONN=" & udl & vbLf & "DBTEMP=" & Tmp)
         Using f As New Form1
             f.Show()
             f.PID.Text = "7001"
-            For Each d In {"a", "b"}
-                Dim dst = Directory.CreateDirectory(Path.Combine(Tmp, d)).FullName, stp = Path.Combine(dst, "MEDFASOP.Data.txt")
-                File.WriteAllText(stp, "SQLCONN=" & cs & vbLf & "UDLCONN=" & udl & vbLf & "DBTEMP=" & dst)
+            ' A second apart, into the same target: each run a folder of its own.
+            For i = 1 To 2
+                Threading.Thread.Sleep(1000)
                 Click(f.Start, stp)
-                Dim ex = Directory.GetDirectories(dst, "Extract-*").Single()
-                Assert.Equal({"Open", "Target=" & dst & "\" & Path.GetFileName(ex) & "\"}, Shown)
+                Dim ex = Directory.GetDirectories(Tmp, "Extract-*").Max()
+                Assert.Equal(i, Directory.GetDirectories(Tmp, "Extract-*").Length)
+                Assert.Equal({"Open", "Target=" & Tmp & "\" & Path.GetFileName(ex) & "\"}, Shown)
                 Assert.Equal(tabs.Select(Function(t) t & ".xml").OrderBy(Function(n) n), Directory.GetFiles(ex).Select(Function(n) Path.GetFileName(n)).OrderBy(Function(n) n))
                 For Each x In Directory.GetFiles(ex)
                     Dim r = XDocument.Load(x).Descendants("{#RowsetSchema}row").Single()

@@ -14,13 +14,18 @@ Public Enum PersistFormatEnum
     adPersistXML = 1
 End Enum
 
+Public Enum ObjectStateEnum
+    adStateClosed = 0
+    adStateOpen = 1
+End Enum
+
 Public Class Connection
     Friend cn As SqlConnection
 
     ''' <summary>
     ''' "File Name=x.udl;": the connection string is the .udl file's OLE DB line, less the keys
     ''' SqlClient doesn't know (Provider and other OLE DB-only ones). Without pooling, Close ends the
-    ''' session, and with it its ## tables.
+    ''' session, and with it its # tables.
     ''' </summary>
     Public Sub Open(cs As String)
         Dim udl As New DbConnectionStringBuilder With {.ConnectionString = cs}
@@ -48,6 +53,12 @@ Public Class Connection
     Public Sub Close()
         cn.Close()
     End Sub
+
+    Public ReadOnly Property State As ObjectStateEnum
+        Get
+            Return If(cn IsNot Nothing AndAlso cn.State = Data.ConnectionState.Open, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+        End Get
+    End Property
 End Class
 
 Public Class Field
