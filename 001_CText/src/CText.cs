@@ -272,7 +272,7 @@ namespace CText
 		{
 			sqlcs = connect;
 			NewText();
-			if ((dblang.ToString() + "") != "")
+			if (dblang != (char)0)
 				NewHelp(dblang, pdflang, pdftab);
 			NewOption();
 			if (connect.ToLower().IndexOf("medfasop", StringComparison.Ordinal) > 0)
@@ -346,11 +346,14 @@ namespace CText
 					tText.Replace(ref dData1);
 					t = (cText)dData1;
 				}
-				db.Close();
 			}
 			catch (Exception ex)
 			{
 				Microsoft.VisualBasic.Interaction.MsgBox("Error in class cTExt in NewHelp" + "\r\n" + "ex=" + ex.Message);
+			}
+			finally
+			{
+				db.Close();
 			}
 		}
 
