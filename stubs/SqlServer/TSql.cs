@@ -1,5 +1,5 @@
 // The T-SQL forms of the given SQL, rewritten for PostgreSQL, and no more: [Name] → "name" (objects are created
-// unquoted, so lowercase), ##Name or #Name → name (CREATE TABLE #Name → CREATE TEMP TABLE name), ISNULL( → COALESCE(,
+// unquoted, so lowercase), #Name → name (CREATE TABLE #Name → CREATE TEMP TABLE name), ISNULL( → COALESCE(,
 // GETDATE() → LOCALTIMESTAMP, CONVERT(varchar(10), x, 120) → to_char(x, 'YYYY-MM-DD'), AS DATETIME → AS timestamp.
 // Text inside '...', "...", $$...$$ and comments is left alone. A batch is split into statements at top-level ';'.
 using System.Text;
@@ -34,12 +34,12 @@ static class TSql
                 b.Append('"').Append(s[(i + 1)..end].ToLowerInvariant()).Append('"');
                 i = end + 1;
             }
-            else if (c == '#' && Regex.Match(s[i..], @"^##?(?=\w)") is { Success: true } hash)
+            else if (c == '#' && i + 1 < s.Length && IsWord(s[i + 1]))
             {
-                int end = WordEnd(s, i + hash.Length);
+                int end = WordEnd(s, i + 1);
                 var create = Regex.Match(b.ToString(), @"\bCREATE\s+TABLE\s+$", RegexOptions.IgnoreCase);
                 if (create.Success) b.Length = create.Index;
-                b.Append(create.Success ? "CREATE TEMP TABLE " : "").Append(s[(i + hash.Length)..end].ToLowerInvariant());
+                b.Append(create.Success ? "CREATE TEMP TABLE " : "").Append(s[(i + 1)..end].ToLowerInvariant());
                 i = end;
             }
             else if (IsWord(c) && !char.IsDigit(c) && (i == 0 || !IsWord(s[i - 1])))
