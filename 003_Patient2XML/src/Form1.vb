@@ -8,6 +8,6 @@ Public Class Form1
     End Sub
 
     Private Sub BPDF_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BPDF.Click
-        Tools.Various.Help(System.Windows.Forms.Application.StartupPath & "\" & System.Windows.Forms.Application.ProductName)
+        Common.Various.Help(System.Windows.Forms.Application.StartupPath & "\" & System.Windows.Forms.Application.ProductName)
     End Sub
 End Class

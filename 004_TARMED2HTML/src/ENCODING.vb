@@ -44,7 +44,7 @@ Module ENCODING
 
     Public Sub LoadEBB()
         Dim ad As New ADO2NET.ADO2NET
-        Dim sql As String = "SELECT Status From dbo.uf_Status4EBB(" & pid & ",' " & SqlText(Tools.Various.ND10(per)) & "') As uf_Status4EBB_1"
+        Dim sql As String = "SELECT Status From dbo.uf_Status4EBB(" & pid & ",' " & SqlText(Common.Various.ND10(per)) & "') As uf_Status4EBB_1"
         Dim stus As String = ""
         ad.Open(sqlcsm, sql)
         If ad.Read Then
@@ -58,7 +58,7 @@ Module ENCODING
         Do While stus.Length < 4
             stus = stus & " "
         Loop
-        stus = Tools.Various.LSTR(stus, 4).ToString.ToLower.TrimEnd
+        stus = Common.Various.LSTR(stus, 4).ToString.ToLower.TrimEnd
         If stus = "end" OrElse stus = "fin" OrElse stus = "ende" OrElse stus = "fine" Then
             ebb = False
         Else
@@ -316,7 +316,7 @@ Module ENCODING
 
     Public Function TARMED2HTML(ByRef tab As BTree2.Table, patient As String, doctor As String, cls As String) As String
 
-        Dim file As String = " " & Tools.Various.CD10(Now) & " " & Tools.Various.LZ(2, Now.Hour) & Tools.Various.LZ(2, Now.Minute) & Tools.Various.LZ(2, Now.Second)
+        Dim file As String = " " & Common.Various.CD10(Now) & " " & Common.Various.LZ(2, Now.Hour) & Common.Various.LZ(2, Now.Minute) & Common.Various.LZ(2, Now.Second)
         file = file.Replace("-", "")
         Dim outh As String
         Dim rowh As String
@@ -367,7 +367,7 @@ Module ENCODING
             patient = patient.Replace("^", "")
         End If
         outh = outh.Replace("%PAT", patient)
-        outh = outh.Replace("%DAT", Tools.Various.ND10(per))
+        outh = outh.Replace("%DAT", Common.Various.ND10(per))
         outh = outh.Replace("%CLS", Mins2Str(tmins) & cls)
         outh = outh.Replace("%SUM", Mins2Str(cmins))
         ' E.g. cmins 50 and tmins 45 give "+5'", while 40 and 45 give "-5'" from the number's own

@@ -35,7 +35,7 @@ Module Program
     End Sub
 
     Public Sub ABEND(message As String, second As String)
-        Tools.Various.ABEND(Tools.Various.Concat(Tools.Various.NEWLINE, message, second))
+        Common.Various.ABEND(Common.Various.Concat(Common.Various.NEWLINE, message, second))
     End Sub
 
 End Module
