@@ -45,21 +45,21 @@ Module ENCODING
     Public Sub LoadEBB()
         Dim ad As New ADO2NET.ADO2NET
         Dim sql As String = "SELECT Status From dbo.uf_Status4EBB(" & pid & ",' " & SqlText(Common.Various.ND10(per)) & "') As uf_Status4EBB_1"
-        Dim stus As String = ""
+        Dim status As String = ""
         ad.Open(sqlcsm, sql)
         If ad.Read Then
-            stus = ad.GetValueI(0)
+            status = ad.GetValueI(0)
         End If
         ad.Close()
         ebb = False
-        If stus.Length = 0 Then Exit Sub
+        If status.Length = 0 Then Exit Sub
         ' Padding ensures the length-4 call always gets at least four characters. Statuses "end",
         ' "fin", "ende" or "fine", case-insensitive, mean no EBB.
-        Do While stus.Length < 4
-            stus = stus & " "
+        Do While status.Length < 4
+            status = status & " "
         Loop
-        stus = Common.Various.LSTR(stus, 4).ToString.ToLower.TrimEnd
-        If stus = "end" OrElse stus = "fin" OrElse stus = "ende" OrElse stus = "fine" Then
+        status = Common.Various.LSTR(status, 4).ToString.ToLower.TrimEnd
+        If status = "end" OrElse status = "fin" OrElse status = "ende" OrElse status = "fine" Then
             ebb = False
         Else
             ebb = True
@@ -194,7 +194,7 @@ Module ENCODING
         Dim itm() As String
         Dim ele As cele
         Dim dele As cele
-        Dim depre As String
+        Dim gruppe As String
         Dim sql As String
         cmins = 0
         ' Rows are filtered on the day text in per, so per must match the stored Datum format.
@@ -210,17 +210,17 @@ Module ENCODING
             tarber = ad.GetValueN("Bereich")
             ele.fakt = ad.GetValueN("Menge")
             GetLeistung(ele.mlnr, ele)
-            depre = ad.GetValueN("GRP").ToString.Trim
+            gruppe = ad.GetValueN("GRP").ToString.Trim
             ' Gruppe holds entries split by ";" with fields "slnr,fakt[,typ]", e.g.
             ' "00.0010,5;00.0020,3,2" gives two sub-rows under the main LNR.
-            If depre.Length Then
+            If gruppe.Length Then
                 ele.grp = "+"
-                grp = depre.Split(Chr(59))
+                grp = gruppe.Split(";"c)
                 For Each g In grp
                     dele = New cele
                     dele.mlnr = ele.mlnr
                     dele.ebb = ele.ebb
-                    itm = g.Split(Chr(44))
+                    itm = g.Split(","c)
                     dele.slnr = itm(0)
                     dele.fakt = itm(1)
                     GetLeistung(dele.slnr, dele)
@@ -336,7 +336,7 @@ Module ENCODING
         Catch ex As Exception
 
         End Try
-        Dim sw As New IO.StreamWriter(pathf, False, utf8)
+        Dim sw As New IO.StreamWriter(pathf, False, latin9)
 
         If ahv.Length = 0 Then
             outh = outh.Replace("%AHV", "?")
@@ -384,7 +384,6 @@ Module ENCODING
         sw.Write(outh)
 
         Dim rc As New BTree2.Cursor
-        Dim rd As New BTree2.Cursor
         Dim rws As String
         tab.Open(True, rc)
         Do While Not rc.EOF
@@ -432,11 +431,9 @@ Module ENCODING
     End Function
 
     Private Function Text4GRP(min As Integer) As String
-        Dim r As String
         ' The sign is dropped, e.g. -15 gives "+15".
         If min < 0 Then min = min * -1
-        r = "+" & min.ToString
-        Return r
+        Return "+" & min.ToString
     End Function
 
     Private Sub Value4HTML(typ As Integer, fakt As Integer, lmin As Integer, pog As Boolean, ByRef min As String, ByRef anz As String)
@@ -466,26 +463,22 @@ Module ENCODING
         End If
     End Function
 
-    Private Sub Template4HTML(ByRef out1 As String, ByRef row2 As String, ByRef out3 As String)
+    Private Sub Template4HTML(ByRef header As String, ByRef row As String, ByRef footer As String)
         Dim tr As IO.StreamReader
         Dim tmp As String
-        Dim ale As ArrayList
-        Dim eof As String
-        Dim utf8 As Text.Encoding = Text.Encoding.GetEncoding(28605)
+        Dim parts As ArrayList
         Try
-            tr = New IO.StreamReader(template, utf8)
+            tr = New IO.StreamReader(template, latin9)
             tmp = tr.ReadToEnd
             tr.Close()
-            ale = New ArrayList
-            eof = "%BEGIN"
-            Common.Various.Line2ItemAL(ale, tmp, eof)
-            out1 = ale.Item(0)
-            tmp = ale.Item(1)
-            ale = New ArrayList
-            eof = "%END"
-            Common.Various.Line2ItemAL(ale, tmp, eof)
-            row2 = ale.Item(0)
-            out3 = ale.Item(1)
+            parts = New ArrayList
+            Common.Various.Line2ItemAL(parts, tmp, "%BEGIN")
+            header = parts.Item(0)
+            tmp = parts.Item(1)
+            parts = New ArrayList
+            Common.Various.Line2ItemAL(parts, tmp, "%END")
+            row = parts.Item(0)
+            footer = parts.Item(1)
         Catch ex As Exception
             ABEND(ex.Message, "")
             Exit Sub

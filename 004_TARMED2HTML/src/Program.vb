@@ -5,8 +5,8 @@
 ''' </summary>
 Module Program
 
-    ' The code page Template4HTML reads the template with (ISO-8859-15); the report is written in it.
-    Public utf8 As Text.Encoding = Text.Encoding.GetEncoding(28605)
+    ' ISO-8859-15 (Latin-9): Template4HTML reads the template in it, and the report and protocol are written in it.
+    Public latin9 As Text.Encoding = Text.Encoding.GetEncoding(28605)
 
     Sub Main(args As String())
         Dim setup As New Common.SetupFile
@@ -31,7 +31,7 @@ Module Program
     End Sub
 
     Public Sub Line2Protocol(line As String)
-        IO.File.AppendAllText(htmlpath & "TARMED2HTML.protocol.txt", line & vbNewLine, utf8)
+        IO.File.AppendAllText(htmlpath & "TARMED2HTML.protocol.txt", line & vbNewLine, latin9)
     End Sub
 
     Public Sub ABEND(message As String, second As String)
