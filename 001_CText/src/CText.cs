@@ -74,7 +74,7 @@ namespace CText
 
 			public override short Compare(ref BTree1.Data d)
 			{
-				return (short)(string.Compare(id, ((cText)d).id));
+				return (short)string.Compare(id, ((cText)d).id);
 			}
 
 		}
@@ -87,20 +87,19 @@ namespace CText
 
 			public override short Compare(ref BTree2.Data d)
 			{
-				short dCompareRet = default(short);
-				dCompareRet = (short)(string.Compare(id, ((cOption)d).id));
-				if (dCompareRet == 0)
+				short n = (short)string.Compare(id, ((cOption)d).id);
+				if (n == 0)
 				{
 					if (data.opt > ((cOption)d).data.opt)
 					{
-						dCompareRet = 1;
+						n = 1;
 					}
 					else if (data.opt < ((cOption)d).data.opt)
 					{
-						dCompareRet = -1;
+						n = -1;
 					}
 				}
-				return dCompareRet;
+				return n;
 			}
 
 		}
@@ -255,24 +254,21 @@ namespace CText
 
 			public override short Compare(ref BTree1.Data d)
 			{
-				short dCompareRet = default(short);
-				int n;
-				dCompareRet = (short)(string.Compare(data.tab, ((cSysTab)d).data.tab));
-				if (dCompareRet == 0)
+				short n = (short)string.Compare(data.tab, ((cSysTab)d).data.tab);
+				if (n == 0)
 				{
-					n = string.Compare(data.col, ((cSysTab)d).data.col);
-					dCompareRet = (short)n;
+					n = (short)string.Compare(data.col, ((cSysTab)d).data.col);
 				}
-				return dCompareRet;
+				return n;
 			}
 
 		}
 
-		public CText(ref string connect, char dblang = (char)0, char pdflang = (char)0, string pdftab = "")
+		public CText(ref string connect, char dblang = '\0', char pdflang = '\0', string pdftab = "")
 		{
 			sqlcs = connect;
 			NewText();
-			if (dblang != (char)0)
+			if (dblang != '\0')
 				NewHelp(dblang, pdflang, pdftab);
 			NewOption();
 			if (connect.ToLower().IndexOf("medfasop", StringComparison.Ordinal) > 0)
@@ -281,7 +277,7 @@ namespace CText
 				NewConsultationMeta();
 				NewFRID();
 				NewFText();
-			};
+			}
 			NewSysTab();
 
 		}
@@ -295,18 +291,17 @@ namespace CText
 			while (db.Read())
 			{
 				var t = new cText();
-				t.id = (db.GetValueI(0)).ToString().ToUpper();
+				t.id = db.GetValueI(0).ToString().ToUpper();
 				t.text = db.GetValueI(1).ToString();
 				BTree1.Data dData = t;
 				tText.Add(ref dData);
-				t = (cText)dData;
 			}
 			db.Close();
 		}
 
 		void NewHelp(char dblang, char pdflang, string pdftab)
 		{
-			string[] dummy;
+			string[] parts;
 			int colblang, colplang;
 			var db = new ADO2NET.ADO2NET();
 			var idText = new cText();
@@ -321,30 +316,28 @@ namespace CText
 					t.text = pdftab.Replace("§" + "\t", "").Trim();
 					BTree1.Data dData = t;
 					tText.Add(ref dData);
-					t = (cText)dData;
-				};
+				}
 
 				db.Open(sqlcs, "SELECT * FROM [dbo].[v_Address4Help]");
 				while (db.Read())
 				{
 					string hlp = "";
-					idText.id = (db.GetValueI(0)).ToString().ToUpper();
+					idText.id = db.GetValueI(0).ToString().ToUpper();
 					cText t = (cText)tText.Find(idText, "=");
-					dummy = t.text.Split('^');
-					t.text = dummy[0];
-					dummy = (db.GetValueI(colplang)).ToString().Split('^');
-					if (dummy.Length > 1)
-						hlp = dummy[dummy.Length - 1];
+					parts = t.text.Split('^');
+					t.text = parts[0];
+					parts = db.GetValueI(colplang).ToString().Split('^');
+					if (parts.Length > 1)
+						hlp = parts[parts.Length - 1];
 					if (hlp.Length == 0)
 					{
-						dummy = (db.GetValueI(colblang)).ToString().Split('^');
-						if (dummy.Length > 1)
-							hlp = dummy[dummy.Length - 1];
-					};
+						parts = db.GetValueI(colblang).ToString().Split('^');
+						if (parts.Length > 1)
+							hlp = parts[parts.Length - 1];
+					}
 					t.text += "^" + hlp;
 					BTree1.Data dData1 = t;
 					tText.Replace(ref dData1);
-					t = (cText)dData1;
 				}
 			}
 			catch (Exception ex)
@@ -359,29 +352,27 @@ namespace CText
 
 		int Lang2Int(char lang)
 		{
-		int retValNum;
-string lowerLang = lang.ToString().ToLower();
-		if (lowerLang == "e")
-		{
-		 retValNum = 1;
-		}
-		else if (lowerLang == "f")
-		{
-		 retValNum = 2;
-		}
-		else if (lowerLang == "g")
-		{
-		 retValNum = 3;
-		}
-		else if (lowerLang == "i")
-		{
-		 retValNum = 4;
-		}
-		else
-		{
-		 retValNum = 1;
-		}
-return retValNum;
+			string lowerLang = lang.ToString().ToLower();
+			if (lowerLang == "e")
+			{
+				return 1;
+			}
+			else if (lowerLang == "f")
+			{
+				return 2;
+			}
+			else if (lowerLang == "g")
+			{
+				return 3;
+			}
+			else if (lowerLang == "i")
+			{
+				return 4;
+			}
+			else
+			{
+				return 1;
+			}
 		}
 
 		void NewOption()
@@ -392,12 +383,11 @@ return retValNum;
 			while (db.Read())
 			{
 				var t = new cOption();
-				t.id = (db.GetValueI(0)).ToString().ToUpper();
-				t.data.text = (db.GetValueI(1)).ToString();
-				t.data.opt = System.Convert.ToInt32((db.GetValueI(2)).ToString());
+				t.id = db.GetValueI(0).ToString().ToUpper();
+				t.data.text = db.GetValueI(1).ToString();
+				t.data.opt = System.Convert.ToInt32(db.GetValueI(2).ToString());
 				BTree2.Data dData = t;
 				tOption.Add(ref dData);
-				t = (cOption)dData;
 			}
 			db.Close();
 		}
@@ -412,18 +402,15 @@ return retValNum;
 				var t = new cMeta();
 				t.data.id1 = System.Convert.ToInt16(db.GetValueI(0));
 				t.data.id2 = System.Convert.ToInt16(db.GetValueI(1));
-				t.data.question = (db.GetValueI(2)).ToString();
+				t.data.question = db.GetValueI(2).ToString();
 				t.data.formula = "";
 				if (t.data.id2 == 0)
-					t.sort = (short)0;
+					t.sort = 0;
 				else
 					t.sort = System.Convert.ToInt16(db.GetValueI(3));
-				if (t.data.id2 == 0)
-					t.sort = (short)0;
 				t.data.yesno = System.Convert.ToBoolean(db.GetValueI(4));
 				BTree2.Data dData = t;
 				tCasehistoryMeta.Add(ref dData);
-				t = (cMeta)dData;
 			}
 			db.Close();
 		}
@@ -438,18 +425,15 @@ return retValNum;
 				var t = new cMeta();
 				t.data.id1 = System.Convert.ToInt16(db.GetValueI(0));
 				t.data.id2 = System.Convert.ToInt16(db.GetValueI(1));
-				t.data.question = (db.GetValueI(2)).ToString();
+				t.data.question = db.GetValueI(2).ToString();
 				if (t.data.id2 == 0)
-					t.sort = (short)0;
+					t.sort = 0;
 				else
 					t.sort = System.Convert.ToInt16(db.GetValueI(3));
-				if (t.data.id2 == 0)
-					t.sort = (short)0;
 				t.data.yesno = System.Convert.ToBoolean(db.GetValueI(4));
-				t.data.formula = (db.GetValueI(5)).ToString();
+				t.data.formula = db.GetValueI(5).ToString();
 				BTree2.Data dData = t;
 				tConsultationMeta.Add(ref dData);
-				t = (cMeta)dData;
 			}
 			db.Close();
 		}
@@ -464,21 +448,20 @@ return retValNum;
 			{
 				t1.data.f1 = System.Convert.ToInt16(db.GetValueI(0));
 				t1.data.f2 = System.Convert.ToInt16(db.GetValueI(1));
-				cFRID dummy1 = (cFRID)tFRID.Find(t1, "=");
-				if (dummy1 is null)
+				cFRID frid = (cFRID)tFRID.Find(t1, "=");
+				if (frid is null)
 				{
-					dummy1 = new cFRID();
-					dummy1.data = t1.data;
-					BTree1.Data dData1 = dummy1;
+					frid = new cFRID();
+					frid.data = t1.data;
+					BTree1.Data dData1 = frid;
 					tFRID.Add(ref dData1);
-					dummy1 = (cFRID)dData1;
+					frid = (cFRID)dData1;
 				}
 				var t2 = new cRID();
 				t2.data.r1 = System.Convert.ToInt16(db.GetValueI(2));
 				t2.data.r2 = System.Convert.ToInt16(db.GetValueI(3));
 				BTree2.Data dData2 = t2;
-				dummy1.rid.Add(ref dData2);
-				t2 = (cRID)dData2;
+				frid.rid.Add(ref dData2);
 			}
 			db.Close();
 		}
@@ -493,10 +476,9 @@ return retValNum;
 				var t = new cFText();
 				t.data.f1 = System.Convert.ToInt16(db.GetValueI(0));
 				t.data.f2 = System.Convert.ToInt16(db.GetValueI(1));
-				t.data.formula = (db.GetValueI(2)).ToString();
+				t.data.formula = db.GetValueI(2).ToString();
 				BTree1.Data dData = t;
 				tFText.Add(ref dData);
-				t = (cFText)dData;
 			}
 			db.Close();
 		}
@@ -509,13 +491,12 @@ return retValNum;
 			while (db.Read())
 			{
 				var t = new cSysTab();
-				t.data.tab = (db.GetValueI(0)).ToString().ToUpper();
-				t.data.col = (db.GetValueI(1)).ToString().ToUpper();
+				t.data.tab = db.GetValueI(0).ToString().ToUpper();
+				t.data.col = db.GetValueI(1).ToString().ToUpper();
 				t.data.xtype = System.Convert.ToInt16(db.GetValueI(2));
 				t.data.quote = System.Convert.ToBoolean(db.GetValueI(3));
 				BTree1.Data dData = t;
 				tSysTab.Add(ref dData);
-				t = (cSysTab)dData;
 			}
 			db.Close();
 
@@ -523,17 +504,13 @@ return retValNum;
 
 		public static string GetText(string id)
 		{
-			string retValStr;
 			var t = new cText();
-			id = id.ToUpper();
-			t.id = id;
+			t.id = id.ToUpper();
 			var d = (cText)tText.Find(t, "=");
 			if (d is null)
-				retValStr = "";
+				return "";
 			else
-				retValStr = d.text;
-			t = null;
-			return retValStr;
+				return d.text;
 		}
 
 		public static ArrayList GetOption(string id)
@@ -561,13 +538,13 @@ return retValNum;
 			db.Open(sqlcs, "SELECT MsgU, HelpU, HasHelp FROM [dbo].[uf_MsgHandlerUserLanguage]() WHERE [ID]=" + id);
 			if (db.Read())
 			{
-				retVal.msg = (db.GetValueI(0)).ToString();
-				retVal.help = (db.GetValueI(1)).ToString();
+				retVal.msg = db.GetValueI(0).ToString();
+				retVal.help = db.GetValueI(1).ToString();
 				retVal.hashelp = System.Convert.ToBoolean(db.GetValueI(2));
 			}
 			else
 			{
-				retVal.msg = id + "";
+				retVal.msg = id.ToString();
 				retVal.help = "";
 				retVal.hashelp = false;
 			}
@@ -670,38 +647,34 @@ return retValNum;
 
 		public static bool GetFText(int f1, int f2, ref sFText data)
 		{
-			bool retVal;
 			var t = new cFText();
 			t.data.f1 = checked((short)f1);
 			t.data.f2 = checked((short)f2);
 			var d = (cFText)tFText.Find(t, "=");
 			if (d is null)
 			{
-				retVal = false;
+				return false;
 			}
 			else
 			{
 				data = d.data;
-				retVal = true;
+				return true;
 			}
-			return retVal;
 		}
 
 		public static bool GetSysTab(string tab, string col, ref sSysTab data)
 		{
-			bool retVal;
 			var t = new cSysTab();
 			t.data.tab = tab.ToUpper();
 			t.data.col = col.ToUpper();
 			var d = (cSysTab)tSysTab.Find(t, "=");
 			if (d is null)
-				retVal = false;
+				return false;
 			else
 			{
 				data = d.data;
-				retVal = true;
+				return true;
 			}
-			return retVal;
 		}
 
 	}
