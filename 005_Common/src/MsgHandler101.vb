@@ -70,31 +70,30 @@ Public Class MsgHandler101
 
         ' Break buttons into parts
         button(0) = buttons
-        ' Peels values off from the largest down: 512, 256, 64, 48, 32, 16, then the button set 5
-        ' to 1. 48 must come before 32 and 16, or Exclamation would split into Question plus
-        ' Critical. YesNo + Question + DefaultButton2 = 292 gives button(10), button(7) and
-        ' button(4) equal to 1.
-        button(11) = button(0) \ 512
-        button(0) = button(0) - button(11) * 512
-        button(10) = button(0) \ 256
-        button(0) = button(0) - button(10) * 256
-        button(9) = button(0) \ 64
-        button(0) = button(0) - button(9) * 64
-        button(8) = button(0) \ 48
-        button(0) = button(0) - button(8) * 48
-        button(7) = button(0) \ 32
-        button(0) = button(0) - button(7) * 32
-        button(6) = button(0) \ 16
-        button(0) = button(0) - button(6) * 16
-        button(5) = button(0) \ 5
-        button(0) = button(0) - button(5) * 5
-        button(4) = button(0) \ 4
-        button(0) = button(0) - button(4) * 4
-        button(3) = button(0) \ 3
-        button(0) = button(0) - button(3) * 3
-        button(2) = button(0) \ 2
-        button(0) = button(0) - button(2) * 2
-        button(1) = button(0) \ 1
+        ' Peels values off from the largest down, the button sets last. Exclamation (48) must come
+        ' before Question (32) and Critical (16), or it would split into the two. YesNo + Question
+        ' + DefaultButton2 = 292 gives button(10), button(7) and button(4) equal to 1.
+        button(11) = button(0) \ MsgBoxStyle.DefaultButton3
+        button(0) = button(0) - button(11) * MsgBoxStyle.DefaultButton3
+        button(10) = button(0) \ MsgBoxStyle.DefaultButton2
+        button(0) = button(0) - button(10) * MsgBoxStyle.DefaultButton2
+        button(9) = button(0) \ MsgBoxStyle.Information
+        button(0) = button(0) - button(9) * MsgBoxStyle.Information
+        button(8) = button(0) \ MsgBoxStyle.Exclamation
+        button(0) = button(0) - button(8) * MsgBoxStyle.Exclamation
+        button(7) = button(0) \ MsgBoxStyle.Question
+        button(0) = button(0) - button(7) * MsgBoxStyle.Question
+        button(6) = button(0) \ MsgBoxStyle.Critical
+        button(0) = button(0) - button(6) * MsgBoxStyle.Critical
+        button(5) = button(0) \ MsgBoxStyle.RetryCancel
+        button(0) = button(0) - button(5) * MsgBoxStyle.RetryCancel
+        button(4) = button(0) \ MsgBoxStyle.YesNo
+        button(0) = button(0) - button(4) * MsgBoxStyle.YesNo
+        button(3) = button(0) \ MsgBoxStyle.YesNoCancel
+        button(0) = button(0) - button(3) * MsgBoxStyle.YesNoCancel
+        button(2) = button(0) \ MsgBoxStyle.AbortRetryIgnore
+        button(0) = button(0) - button(2) * MsgBoxStyle.AbortRetryIgnore
+        button(1) = button(0) \ MsgBoxStyle.OkCancel
         button(0) = button(0) - button(1)
         If button(0) <> 0 Then
             ABEND("FatalError(MsgHandler.Show101): Check buttons=" & buttons & " Remain=" & button(0))
