@@ -14,7 +14,6 @@ Module patient2xml
 
         Const MEDFASOPNAME = "MEDFASOP.Data.txt"
 
-        medfasop = ""
         pid = pid.Trim
         ' pid is spliced unquoted into every query below, so it must be numeric.
         If Not IsNumeric(pid) Then
@@ -88,7 +87,6 @@ Module patient2xml
             rs.Save(dst & "T_PatientAddition.xml", PersistFormatEnum.adPersistXML)
             rs.Close()
 
-            Common.Various.Substitute(sql, "SELECT *", "DELETE")
             sql = "SELECT * FROM T_TreatmentTime WHERE PID = " & pid
             rs.Open(sql, adoc, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
             rs.Save(dst & "T_TreatmentTime.xml", PersistFormatEnum.adPersistXML)

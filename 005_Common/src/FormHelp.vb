@@ -155,7 +155,7 @@ Public Class FormHelp
 						type = "#"c		' # for page #
 					Case Else
 						type = "#"c		' # for page #
-						x = CStr(0)
+						x = "0"
 				End Select
 			Else
 				type = "!"c	 ' no PDF nor window
@@ -189,6 +189,6 @@ Public Class FormHelp
 			If Not IsNothing(k) Then Return k.id & k.Text
 		Catch ex As Exception
 		End Try
-		Return CStr(0)
+		Return "0"
 	End Function
 End Class

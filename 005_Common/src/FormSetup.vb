@@ -23,7 +23,7 @@ Public Class FormSetup
 
         Dim ctrl As Control
         Dim text0, text1 As String
-        Dim [ctype] As String
+        Dim typeName As String
 
         'Set actual form ON TOP
         frm.TopMost = True
@@ -36,7 +36,7 @@ Public Class FormSetup
         If Not text0 = "" Then
             ' Passing frm.Text ByRef makes Visual Basic write the translated caption back to the
             ' property after the call.
-            SplitValue(CStr(Various.GetFormID(frm.Name)), text0, frm.Text, text1)
+            SplitValue(CStr(ID), text0, frm.Text, text1)
         End If
 
         If frm.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedToolWindow Then
@@ -45,8 +45,8 @@ Public Class FormSetup
 
         'Loop to find each controller in the form
         For Each ctrl In frm.Controls
-            [ctype] = ctrl.GetType.Name
-            Select Case [ctype]
+            typeName = ctrl.GetType.Name
+            Select Case typeName
                 Case "DataGridView", "DataGrid"
                     ' A legacy DataGrid has no DataGridView columns to translate.
                     If TypeOf ctrl Is DataGridView Then LoadGridViewHeader(frm, CType(ctrl, DataGridView), tip)
@@ -177,7 +177,7 @@ Public Class FormSetup
         If Not IsDBNull(value) Then
             ' help stays "0" when no help segment is found.
             text = "" : tip = "" : help = "0"
-            splitter = value.Split(CType("^", Char))
+            splitter = value.Split("^"c)
             Try
                 text = splitter(0)
                 For Each item In splitter

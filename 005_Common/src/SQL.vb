@@ -189,7 +189,7 @@ Public Class SQL
     Public Shared Function MakeLike(ByRef sqlcs As String, column As String, sql As String, key As Boolean) As String
         'liefert WHERE-Klausel für LIKE-Abfrage
         Dim where As String
-        Dim SQL2NET As ADO2NET.ADO2NET : SQL2NET = New ADO2NET.ADO2NET
+        Dim SQL2NET As New ADO2NET.ADO2NET
         Dim i As Int32
         Dim j As Int32
         Dim word As String
@@ -247,7 +247,7 @@ Public Class SQL
     Public Shared Function CheckLastUpdate(ByRef sqlcs As String, table As String, where As String, ByRef updatetime As Date, ByRef updateuser As String) As Boolean
         'Abfrage, ob in der DB neuerer Satz
 
-        Dim SQL2NET As ADO2NET.ADO2NET : SQL2NET = New ADO2NET.ADO2NET
+        Dim SQL2NET As New ADO2NET.ADO2NET
 
         Try
             SQL2NET.Open(sqlcs, "SELECT [UpdateUser] FROM [dbo].[" & table & "] WHERE " & where & " AND [dbo].[uf_CompareDT]([UpdateTime],CAST('" & updatetime & "' AS DATETIME))<>0")
@@ -265,7 +265,7 @@ Public Class SQL
     Public Shared Function GetNEWIDS(ByRef sql As String, ByRef sqlcs As String) As String
         'Bei NewIDs die ID holen und im Result einsetzen
 
-        Dim SQL2NET As ADO2NET.ADO2NET : SQL2NET = New ADO2NET.ADO2NET
+        Dim SQL2NET As New ADO2NET.ADO2NET
 
         SQL2NET.Open(sqlcs, "SELECT [dbo].[uf_NEWIDS]() AS [ID]")
         SQL2NET.Read()

@@ -23,7 +23,7 @@ Public Class SetupFile
     Public Sub Init(file As String)
         Dim line As String
         Dim pos As Int32
-        Dim param As cParamEle : param = New cParamEle
+        Dim param As cParamEle
 
         fullpath = file
 
@@ -51,7 +51,7 @@ Public Class SetupFile
 
     Public Sub ChangeFile(param As String, value As String)
         Dim p As New cParamEle
-        Dim q As New cParamEle
+        Dim q As cParamEle
 
         p.parameter = UCase(Trim(param))
         q = CType(tParam.Find(p, "="), cParamEle)
@@ -87,14 +87,12 @@ Public Class SetupFile
 
     Public Sub ChangeValue(param As String)
         Dim setup As New cParamEle
-        Dim formerValue As String
         Dim input As String
         Dim message As String
 
         setup.parameter = Trim(param)
         Dim o As cParamEle = CType(tParam.Find(setup, "="), cParamEle)
         If o Is Nothing Then ABEND("FatalError(SetupFile.Change) Parameter=" & param)
-        formerValue = o.value
 
         Do
             input = InputBox("Value", setup.parameter, o.value)

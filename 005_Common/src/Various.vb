@@ -58,7 +58,7 @@ Public Class Various
     ''' throws if dt is no date.
     ''' </summary>
     Public Shared Function DT19(dt As Object) As String
-        DT19 = LZ(2, Day(CType(dt, Date))) & "." & LZ(2, Month(CType(dt, Date))) & "." & CStr(Year(CType(dt, Date))) & " " & LZ(2, (Hour(CType(dt, Date)))) & ":" & LZ(2, (Minute(CType(dt, Date)))) & ":" & LZ(2, Second(CType(dt, Date)))
+        DT19 = LZ(2, Day(CType(dt, Date))) & "." & LZ(2, Month(CType(dt, Date))) & "." & CStr(Year(CType(dt, Date))) & " " & LZ(2, Hour(CType(dt, Date))) & ":" & LZ(2, Minute(CType(dt, Date))) & ":" & LZ(2, Second(CType(dt, Date)))
     End Function
 
     Public Shared Function DTL(dt As String, l As Short) As String
@@ -116,7 +116,7 @@ Public Class Various
         Next
         ' The leading "0" makes a name without trailing digits return 0, e.g. "frmOrder12" gives
         ' 12 and "frm" gives 0. More digits than Integer holds throw.
-        id = CStr(0) & id
+        id = "0" & id
         GetFormID = CInt(id)
     End Function
 
@@ -182,7 +182,7 @@ Public Class Various
             ' Fields are split at dot, colon or space, and two separators in a row give an empty
             ' field. More fields than dateType letters or than six makes Exit Function return
             ' False, with output empty.
-            Do While Common.Various.ItemS(dt, input, ".: ", i)
+            Do While ItemS(dt, input, ".: ", i)
                 If i > Len(dateType) Then ' nicht mehr Einträge feststellen als eingegeben bzw. gewünscht
                     Exit Function
                 End If
@@ -372,7 +372,7 @@ Public Class Various
     ''' is empty.
     ''' </summary>
     Public Shared Sub Substitute(ByRef str As String, comp As String, subst As String)
-        str = (str.Replace(comp, subst))
+        str = str.Replace(comp, subst)
     End Sub
 
     ''' <summary>
@@ -387,9 +387,7 @@ Public Class Various
     ''' The time comes from the database view, so it follows the server clock, not this machine's.
     ''' </summary>
     Public Shared Function CurrentDT(sqlcs As String) As Object
-        Dim ado As ADO2NET.ADO2NET
-        CurrentDT = Nothing
-        ado = New ADO2NET.ADO2NET()
+        Dim ado As New ADO2NET.ADO2NET()
         ado.Open(sqlcs, "SELECT [DateTime] FROM [dbo].[v_CurrentDT]")
         ado.Read()
         CurrentDT = ado.GetValueI(0)
@@ -404,7 +402,7 @@ Public Class Various
     Public Shared Function GetUserPDF(dbdoc As String, dblang As Char, userlang As Char) As String
         Dim userLanguages As String
         Dim pdf As String
-        Dim userpdf As String()
+        Dim languages As String()
 
         pdf = Dir(dbdoc & "." & CStr(dblang) & ".pdf", FileAttribute.Normal)
         If pdf = "" Then
@@ -412,12 +410,12 @@ Public Class Various
         End If
 
         userLanguages = userlang & ",e,f,g,i"
-        userpdf = userLanguages.Split(","c)
-        For Each userLanguages In userpdf
-            pdf = Dir(dbdoc & "." & userLanguages & ".pdf", FileAttribute.Normal)
+        languages = userLanguages.Split(","c)
+        For Each lang As String In languages
+            pdf = Dir(dbdoc & "." & lang & ".pdf", FileAttribute.Normal)
             If pdf <> "" Then
                 ' Dir returns only the file name, so the path is rebuilt from dbdoc.
-                pdf = dbdoc & "." & userLanguages & ".pdf"
+                pdf = dbdoc & "." & lang & ".pdf"
                 Exit For
             End If
         Next
@@ -429,12 +427,9 @@ Public Class Various
     ''' replaced). Any failure gives "", and an empty file gives Nothing.
     ''' </summary>
     Public Shared Function GetTAB(pdf As String) As String
-        Dim enc As System.Text.Encoding
-        enc = System.Text.Encoding.UTF8
         Try
-            Using sRead As System.IO.StreamReader = New System.IO.StreamReader(pdf.Substring(0, pdf.Length - 3) & "tab", enc)
+            Using sRead As New System.IO.StreamReader(pdf.Substring(0, pdf.Length - 3) & "tab", System.Text.Encoding.UTF8)
                 GetTAB = sRead.ReadLine()
-                sRead.Close()
             End Using
         Catch ex As Exception
             GetTAB = ""
