@@ -6,14 +6,14 @@ Imports System.Windows.Forms
 ''' comparable Tag.
 ''' </summary>
 Public Class FormHandler
-	Private Class etc
+	Private Class ByParent
 		Inherits BTree2.Data
 		''' <summary>
 		''' Orders by parent Tag, then by child Tag; two entries are equal only when both match.
 		''' </summary>
 		Public Overloads Overrides Function Compare(ByRef d As BTree2.Data) As Short
 			Dim rc As Short
-			With CType(d, FormHandler.etc)
+			With CType(d, FormHandler.ByParent)
 				If e.Tag < .e.Tag Then
 					rc = -1
 				ElseIf e.Tag > .e.Tag Then
@@ -31,14 +31,14 @@ Public Class FormHandler
 		Public e As Form
 		Public t As Form
 	End Class
-	Private Class tec
+	Private Class ByChild
 		Inherits BTree2.Data
 		''' <summary>
 		''' Orders by child Tag first, so a child's entry is found from the child and its parent.
 		''' </summary>
 		Public Overloads Overrides Function Compare(ByRef d As BTree2.Data) As Short
 			Dim rc As Short
-			With CType(d, FormHandler.tec)
+			With CType(d, FormHandler.ByChild)
 				If t.Tag < .t.Tag Then
 					rc = -1
 				ElseIf t.Tag > .t.Tag Then
@@ -74,8 +74,8 @@ Public Class FormHandler
 	End Sub
 
 	Public Sub Add(ByVal frm As Form, ByVal exfrm As Form)
-		Dim et As New etc
-		Dim te As New tec
+		Dim et As New ByParent
+		Dim te As New ByChild
 		' Only the parent shows in the taskbar; its children are reached through it.
 		frm.ShowInTaskbar = False
 		et.e = exfrm
@@ -87,25 +87,25 @@ Public Class FormHandler
 		teTab.Add(te)
 	End Sub
 	Public Sub Remove(ByVal frm As Form, ByVal exfrm As Form)
-		Dim et As New etc
-		Dim keep4compare As etc
-		Dim te As New tec
+		Dim et As New ByParent
+		Dim entry As ByParent
+		Dim te As New ByChild
 		et.e = frm
 		et.t = frm
 		' The key uses frm for both parts, so the search starts among frm's own children and ends
 		' at the first entry with another parent. Entries are not deleted here, so each Close must
 		' remove its child's entry, otherwise Find returns the same entry again.
 		Do
-			keep4compare = etTab.Find(et, ">")
-			If (keep4compare Is Nothing) OrElse (keep4compare.e.Tag <> et.e.Tag) Then Exit Do
-			keep4compare.t.Close()
+			entry = etTab.Find(et, ">")
+			If (entry Is Nothing) OrElse (entry.e.Tag <> et.e.Tag) Then Exit Do
+			entry.t.Close()
 		Loop
 		et.e = exfrm
 		et.t = frm
 		etTab.Delete(et)
 		te.t = frm
 		te.e = exfrm
-		Dim h As tec = teTab.Find(te, "=")
+		Dim h As ByChild = teTab.Find(te, "=")
 		If h IsNot Nothing Then
 			If h.b IsNot Nothing Then
 				' Standard style tells SwitchButton that no window is open, so the next click
@@ -120,7 +120,7 @@ Public Class FormHandler
 	''' order, or Nothing.
 	''' </summary>
 	Public Function FindWithName(ByVal name As String) As Form
-		Dim et As etc, tab As BTree2.Cursor
+		Dim et As ByParent, tab As BTree2.Cursor
 		etTab.Open(False, tab)
 		Do Until tab.EOF
 			etTab.Read(tab, et)
@@ -131,51 +131,51 @@ Public Class FormHandler
 		Return Nothing
 	End Function
 	Public Function FindToName(ByRef exfrm As Form, ByVal toname As String) As Form
-		Dim et As New etc
+		Dim et As New ByParent
 		et.e = exfrm
 		et.t = exfrm
-		Dim keep4compare As etc = etTab.Find(et, ">")
+		Dim entry As ByParent = etTab.Find(et, ">")
 		Do
-			If (keep4compare Is Nothing) OrElse (keep4compare.e.Tag <> et.e.Tag) Then Exit Do
-			If String.Compare(toname, keep4compare.t.Name) = 0 Then Return keep4compare.t
-			keep4compare = etTab.Fore
+			If (entry Is Nothing) OrElse (entry.e.Tag <> et.e.Tag) Then Exit Do
+			If String.Compare(toname, entry.t.Name) = 0 Then Return entry.t
+			entry = etTab.Fore
 		Loop
 		Return Nothing
 	End Function
 	Public Sub CloseToName(ByRef exfrm As Form, ByVal toname As String)
-		Dim et As New etc
+		Dim et As New ByParent
 		et.e = exfrm
 		et.t = exfrm
-		Dim keep4compare As etc = etTab.Find(et, ">")
+		Dim entry As ByParent = etTab.Find(et, ">")
 		Do
-			If (keep4compare Is Nothing) OrElse (keep4compare.e.Tag <> et.e.Tag) Then Exit Do
-			If String.Compare(toname, keep4compare.t.Name) = 0 Then
-				keep4compare.t.Close()
-				etTab.Delete(keep4compare)
+			If (entry Is Nothing) OrElse (entry.e.Tag <> et.e.Tag) Then Exit Do
+			If String.Compare(toname, entry.t.Name) = 0 Then
+				entry.t.Close()
+				etTab.Delete(entry)
 				' After a delete the search restarts from the parent's start key instead of
 				' stepping on with Fore.
-				keep4compare = etTab.Find(et, ">")
+				entry = etTab.Find(et, ">")
 			Else
-				keep4compare = etTab.Fore
+				entry = etTab.Fore
 			End If
 		Loop
 	End Sub
 	Public Sub CloseExFrm(ByRef exfrm As Form)
-		Dim et As New etc
+		Dim et As New ByParent
 		et.e = exfrm
 		et.t = exfrm
 		Do
-			Dim keep4compare As etc = etTab.Find(et, ">")
-			If (keep4compare Is Nothing) OrElse (keep4compare.e.Tag <> et.e.Tag) Then Exit Do
-			keep4compare.t.Close()
-			etTab.Delete(keep4compare)
+			Dim entry As ByParent = etTab.Find(et, ">")
+			If (entry Is Nothing) OrElse (entry.e.Tag <> et.e.Tag) Then Exit Do
+			entry.t.Close()
+			etTab.Delete(entry)
 		Loop
 	End Sub
 	''' <summary>
 	''' Shows or hides every registered child; parents are left as they are.
 	''' </summary>
 	Public Sub VisibleAll(ByVal flag As Boolean)
-		Dim te As tec, tab As BTree2.Cursor
+		Dim te As ByChild, tab As BTree2.Cursor
 		teTab.Open(flag, tab)
 		Do Until tab.EOF
 			teTab.Read(tab, te)
@@ -199,10 +199,10 @@ Public Class FormHandler
 		End If
 	End Function
 	Public Sub LinkButton(ByVal btn As Button, ByVal exfrm As Form)
-		Dim te As New tec
+		Dim te As New ByChild
 		te.t = CType(btn.Tag, Form)
 		te.e = exfrm
-		Dim res As tec = teTab.Find(te, "=")
+		Dim res As ByChild = teTab.Find(te, "=")
 		' Nothing changes unless the pair was added before; the button must carry its Form in Tag.
 		If res IsNot Nothing Then
 			res.b = btn
