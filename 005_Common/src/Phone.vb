@@ -40,10 +40,10 @@ Public Class Phone
     End Sub
 
     Public Sub Load(ByRef utext As CText.CText, ByVal phone As Object, Optional ByVal read As Boolean = False)
-        Dim i As Int16 'Short
-        Dim l As Int32 '  Integer
+        Dim i As Int16
+        Dim l As Int32
         Dim phoneList As System.Collections.ArrayList
-        Dim phoneStri As String
+        Dim phoneText As String
 
 
         ' A new load starts from empty entries, so no number of the last load stays.
@@ -62,12 +62,12 @@ Public Class Phone
         phoneList = New System.Collections.ArrayList
 
         If IsDBNull(phone) = True Then
-            phoneStri = ""
+            phoneText = ""
         Else
-            phoneStri = phone
+            phoneText = phone
         End If
 
-        Call Line2ItemAL(phoneList, phoneStri, ";")
+        Call Line2ItemAL(phoneList, phoneText, ";")
 
         For l = 0 To (phoneList.Count - 1)
             ' fpe is only a search key, since Compare reads nothing but id.

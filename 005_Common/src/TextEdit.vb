@@ -20,10 +20,10 @@ Public Class TextEdit
     End Function
 
     Public Function Run(ByRef frm1 As Form, ByRef msghdl As MsgHandler101, Editor As String, ByRef dbtext As Object, read As Boolean, size As Int16, Optional temp As String = "") As Boolean
-        Dim utf8n As System.Text.Encoding : utf8n = System.Text.Encoding.UTF8
+        Dim utf8n As System.Text.Encoding = System.Text.Encoding.UTF8
         Dim attr As Object
         Dim pos As Int32
-        Dim args As String : args = ""
+        Dim args As String = ""
         Dim lensf As Int32
         Dim SW As System.IO.StreamWriter
 
