@@ -202,7 +202,7 @@ Public Class MsgHandler101
 
         UserLanguage(Me, Nothing)
         Me.Text = " " & msgID
-        ' Blocks until Button_Click hides the form. isClick then holds the result.
+        ' Blocks until Button_Click ends the dialog. isClick then holds the result.
         Me.ShowDialog()
 
         Show101 = isClick
@@ -265,7 +265,8 @@ Public Class MsgHandler101
                 ABEND("MsgHandler101.Button_Click=" & w.Tag & " unknown")
         End Select
 
-        Me.Hide()
+        ' Ends the dialog. Under Mono, only a DialogResult enables the other forms again, not Hide.
+        Me.DialogResult = System.Windows.Forms.DialogResult.OK
     End Sub
 
 End Class

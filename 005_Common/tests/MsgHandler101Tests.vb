@@ -35,5 +35,12 @@ Public Class MsgHandler101Tests
 		Next
 		Assert.Equal(0, m.Controls("Button3").TabIndex)
 		m.Close()
+		' A form shown before the message is enabled again once it is answered.
+		Dim caller As New Form
+		caller.Show()
+		Answer(" 9401|Hm|Information,OK,Help", 1)
+		Call New MsgHandler101(fh, "", ut).Show101(9401, "", MsgBoxStyle.OkOnly)
+		Assert.True(caller.Enabled)
+		caller.Close()
 	End Sub
 End Class
